@@ -2,7 +2,7 @@
 # Builds every project, then runs the tests with xunit's console runner under Mono and Xvfb.
 set -euo pipefail
 cd "$(dirname "$0")"
-for project in src/oblaDor.vbproj tests/oblaDor.Tests.vbproj; do
+for project in src/oblaDor.vbproj example/Example.vbproj tests/oblaDor.Tests.vbproj; do
   dotnet build "$project" -nologo -v q
 done
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
