@@ -807,7 +807,7 @@ Partial Public Class xmlDBManager
                     Catch exc As Exception
                         Call CloseLoadProgressForm()
                         Dim X As New DataBaseCreateException(exc.Message & vbNewLine & exc.StackTrace)
-                        Throw exc
+                        Throw X
                     End Try
                     Call CloseLoadProgressForm()
                 Else
