@@ -335,7 +335,7 @@ Public Class xmlDBManagerTests
     End Sub
 
     <Fact>
-    Public Sub CloseAndDisposeRemoveOnlyThisUsersLine()
+    Public Sub CloseAndDisposeRemoveOnlyThisUsersLineAndUnlockAllTheFile()
         CreateDatabase()
         Dim mgr As xmlDBManager = LoadedManager(NewDataSet())
         File.AppendAllLines(LockFile, {OtherUsersLine})
@@ -347,13 +347,7 @@ Public Class xmlDBManagerTests
         File.AppendAllLines(LockFile, {OtherUsersLine})
         mgr.Close()
         Assert.Equal({OtherUsersLine}, File.ReadAllLines(LockFile))
-    End Sub
 
-    <Fact>
-    Public Sub UnlockAllDeletesTheLockFile()
-        CreateDatabase()
-        Dim mgr As xmlDBManager = LoadedManager(NewDataSet())
-        File.AppendAllLines(LockFile, {OtherUsersLine})
         mgr.UnlockAll()
         Assert.False(File.Exists(LockFile))
     End Sub
