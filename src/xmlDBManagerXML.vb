@@ -897,13 +897,13 @@ Partial Public Class xmlDBManager
                     If UseZipCompression OrElse ConsiderZipCompression Then
                         If MyDataSetFileNames.DataSetFullFileName.ToLower.EndsWith(".zip") Then
                             Using s As Stream = ZipUnzip.CreateUnzipInputStream(fs, False)
-                                MyDataSetToFill.ReadXml(s)
+                                MyDataSetToFill.ReadXml(s, MyXMLReadMode)
                             End Using
                         Else
-                            MyDataSetToFill.ReadXml(fs)
+                            MyDataSetToFill.ReadXml(fs, MyXMLReadMode)
                         End If
                     Else
-                        MyDataSetToFill.ReadXml(fs)
+                        MyDataSetToFill.ReadXml(fs, MyXMLReadMode)
                     End If
                 End Using
                 For Each tblCurrent As DataTable In MyDataSetToFill.Tables

@@ -193,6 +193,24 @@ Public Class xmlDBManagerTests
     End Sub
 
     <Fact>
+    Public Sub XMLReadModeDecidesWhetherUnknownTablesAreRead()
+        CreateDatabase("eins")
+        File.WriteAllText(DataFile, File.ReadAllText(DataFile).Replace("</AppData>", "<tabNeu><A>1</A></tabNeu></AppData>"))
+        Dim ds As DataSet = NewDataSet()
+        Using LoadedManager(ds)
+            Assert.False(ds.Tables.Contains("tabNeu"))
+        End Using
+
+        ds = NewDataSet()
+        Using mgr As xmlDBManager = Manager(ds)
+            mgr.XMLReadMode = XmlReadMode.InferSchema
+            mgr.Load()
+            Assert.Equal("1", ds.Tables("tabNeu").Rows(0)("A"))
+            Assert.Equal({"eins"}, Notes(ds))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DataSetWithAFilledVersionTableIsNotReadAgain()
         CreateDatabase("eins")
         Dim ds As DataSet = NewDataSet()
