@@ -826,7 +826,9 @@ Partial Public Class xmlDBManager
                     Try
                         ' The chosen folder is stored under HKEY_LOCAL_MACHINE, which needs
                         ' write rights. A denial becomes NoRightsToSetDataPathException.
-                        Registry.LocalMachine.OpenSubKey(MyRegistryPath, True).SetValue("DataPath", dlg.SelectedPath.Trim())
+                        Using rk As RegistryKey = Registry.LocalMachine.OpenSubKey(MyRegistryPath, True)
+                            rk.SetValue("DataPath", dlg.SelectedPath.Trim())
+                        End Using
                     Catch exc As Exception
                         If TypeOf exc Is System.Security.SecurityException Then
                             Throw New NoRightsToSetDataPathException("Zugriff auf die Windows-System-Registrierung wurde verweigert.")
@@ -1000,6 +1002,9 @@ Partial Public Class xmlDBManager
             If sr1 IsNot Nothing Then
                 sr1.Close()
                 sr1.Dispose()
+            End If
+            If fst IsNot Nothing Then
+                fst.Close()
             End If
             Throw ex
         End Try
@@ -1205,6 +1210,9 @@ Partial Public Class xmlDBManager
                 End If
             End If
         End While
+        If rkResult IsNot Nothing Then
+            rkResult.Close()
+        End If
     End Sub
     ''' <summary>
     ''' Datenpfad lt. Datenfile verwenden
@@ -1279,9 +1287,14 @@ Partial Public Class xmlDBManager
 
     Private Sub CloseLoadProgressForm()
         If MyCurrentProgressLoadingForm IsNot Nothing Then
-            ' This also disposes a form that the caller set through LoadProgressForm.
-            MyCurrentProgressLoadingForm.Close()
-            MyCurrentProgressLoadingForm.Dispose()
+            If MyCurrentProgressLoadingForm Is MyExternalProgressLoadingForm Then
+                ' A form that the caller set through LoadProgressForm is only hidden, so the next
+                ' Load can show it again.
+                MyCurrentProgressLoadingForm.Hide()
+            Else
+                MyCurrentProgressLoadingForm.Close()
+                MyCurrentProgressLoadingForm.Dispose()
+            End If
         End If
     End Sub
 
@@ -1653,8 +1666,14 @@ Partial Public Class xmlDBManager
 
     Private Sub CloseSavingProgressForm()
         If MyCurrentProgressSavingForm IsNot Nothing Then
-            MyCurrentProgressSavingForm.Close()
-            MyCurrentProgressSavingForm.Dispose()
+            If MyCurrentProgressSavingForm Is MyExternalProgressSavingForm Then
+                ' A form that the caller set through SaveProgressForm is only hidden, so the next
+                ' Save can show it again.
+                MyCurrentProgressSavingForm.Hide()
+            Else
+                MyCurrentProgressSavingForm.Close()
+                MyCurrentProgressSavingForm.Dispose()
+            End If
         End If
     End Sub
     ''' <summary>

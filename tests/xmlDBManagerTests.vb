@@ -466,6 +466,16 @@ Public Class xmlDBManagerTests
         mgr.IgnoreVersionForUpdate = True
         mgr.Load()
         Assert.Same(external, Assert.Single(shown))
+
+        ' The caller's forms are shown again on the next Load and Save.
+        shown.Clear()
+        mgr.Load()
+        Assert.Same(external, Assert.Single(shown))
+        Dim externalSaving As New Form
+        mgr.SaveProgressForm = externalSaving
+        mgr.Save(False)
+        mgr.Save(False)
+        Assert.False(externalSaving.IsDisposed)
     End Sub
 
 End Class
