@@ -566,10 +566,6 @@ Partial Public Class xmlDBManager
         Dim UserIsLocked As Boolean = False
         Dim LockThroughThisPC As Boolean = False
 
-        Dim cnt As Integer
-        Dim ComputerName As String
-        Dim UserName As String
-
         Dim FileLockInfosAll As List(Of FileLockInfoResult) = Nothing
         Dim FileLockInfosInConflict As List(Of FileLockInfoResult) = Nothing
 
@@ -636,7 +632,6 @@ Partial Public Class xmlDBManager
                     ' Only the first conflicting line is shown and passed to the exception.
                     ComputerNameInConflict = FileLockInfosInConflict.First.ComputerName
                     UserNameInConflict = FileLockInfosInConflict.First.WindowsUserName
-                    Dim MsgText As String = "Die Datenbank wird derzeit von Rechner " & ComputerNameInConflict & ", Benutzer " & UserNameInConflict & " verwendet" & vbNewLine & "und kann nicht verwendet werden."
                     strText = "Die Datenbank wird derzeit von Rechner " & ComputerNameInConflict & ", Benutzer " & UserNameInConflict & " verwendet" & vbNewLine & "und kann nicht verwendet werden." & vbNewLine & "Bitte beachten Sie, dass bei gleichzeitiger Benutzung durch mehrere " & vbNewLine & "Anwender schwere Fehler und Datenverluste entstehen können. " & vbNewLine & "Möchten Sie die Datenbank trotzdem verwenden?"
                 End If
             End If
@@ -714,9 +709,7 @@ Partial Public Class xmlDBManager
         Dim UpdateRequired As Boolean = False
         Dim DBMustBeCreated As Boolean = False
         Dim SelectFolderAndTryAgain As Boolean = False
-        Dim CreateNewDataBase As Boolean = False
         Dim AbortLoading As Boolean = False
-        Dim AutoBackupOK As Boolean = False
         Dim CurrentDatasetVersion As String = ""
         Dim GetBackupFileName As Boolean = False
 
@@ -806,8 +799,7 @@ Partial Public Class xmlDBManager
                         Call Me.Save(False)
                     Catch exc As Exception
                         Call CloseLoadProgressForm()
-                        Dim X As New DataBaseCreateException(exc.Message & vbNewLine & exc.StackTrace)
-                        Throw X
+                        Throw New DataBaseCreateException(exc.Message & vbNewLine & exc.StackTrace)
                     End Try
                     Call CloseLoadProgressForm()
                 Else
@@ -974,11 +966,11 @@ Partial Public Class xmlDBManager
                     strText = strText.Replace("<Version>", "")
                     strText = strText.Replace("</Version>", "")
                     strText = strText.Trim
-                    Dim X As Decimal
+                    Dim VersionNumber As Decimal
                     ' Example: "<Version>V1,5</Version>" gives "V1,5". The part "1,5" is
                     ' parsed with the current culture only to check that it is a number; the
                     ' returned string keeps the "V".
-                    If Decimal.TryParse(strText.Replace("V", ""), X) Then
+                    If Decimal.TryParse(strText.Replace("V", ""), VersionNumber) Then
                         strVersion = strText
                     Else
                         'Fehler, Country-Settings wahrscheinlich nicht deutsch
@@ -1196,7 +1188,6 @@ Partial Public Class xmlDBManager
                     Else
                         'Wenn keiner ausgesucht wurde, dann Msgbox "Wollen Sie es nochmals probieren?" 
                         'Löschen des vorhandenen guten Treiberpfads, wenn Benutzer ABBRUCH wählt
-                        MsgRes = MsgBoxResult.Ok
                         MsgRes = MsgBox("Sie haben keinen gültigen Datenpfad ausgewählt." & vbNewLine & "Möchten Sie den Vorgang wiederholen?", MsgBoxStyle.OkCancel Or MsgBoxStyle.Question, "Frage")
                         If MsgRes = MsgBoxResult.Ok Then
                             ContinueLoop = True
@@ -1557,7 +1548,6 @@ Partial Public Class xmlDBManager
         ' A read-only or deleted instance throws. A dataset that was never loaded or created
         ' returns False without writing. Otherwise there are up to three write attempts, each
         ' checked for a complete closing tag.
-        Const MessageSeperator = ";"
         Dim SavingWasSuccessFul As Boolean = True
         If IsReadonly Then
             Throw New DataBaseIsReadOnlyException("Datenbank gesperrt")
@@ -1604,7 +1594,7 @@ Partial Public Class xmlDBManager
                     If File.Exists(MyDataSetFileNames.DataSetFullFileName) Then
                         File.Delete(MyDataSetFileNames.DataSetFullFileName)
                     End If
-                    Dim fo As FileOptions = CType(If(UseWriteThrough, FileOptions.WriteThrough, 0), FileOptions)
+                    Dim fo As FileOptions = If(UseWriteThrough, FileOptions.WriteThrough, FileOptions.None)
                     ' FileShare.None keeps other processes from opening the file while it is
                     ' being written.
                     Using fs As New FileStream(MyDataSetFileNames.DataSetFullFileName, FileMode.Create, FileAccess.Write, FileShare.None, 8192, fo)
