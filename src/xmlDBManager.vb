@@ -14,14 +14,14 @@ Partial Public Class xmlDBManager
 #Region "Declarations"
 
     ''' <summary>
-    ''' DataSetFullFileName is the current full path in its .xml or .zip form. LockFileName is a
-    ''' full path too, and DataSetFileName has no folder.
+    ''' DataSetFullFileName is the current full path in its .xml or .zip form. LockFullFileName is
+    ''' a full path too, and DataSetFileName has no folder.
     ''' </summary>
     Private Structure DataSetFileNames
         Dim DataSetFullFileName As String
         Dim DataSetFileName As String
         Dim DataSetFileNameWithoutExtension As String
-        Dim LockFileName As String
+        Dim LockFullFileName As String
     End Structure
 
     ''' <summary>

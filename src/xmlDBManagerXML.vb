@@ -510,7 +510,7 @@ Partial Public Class xmlDBManager
 
         ReturnValue.DataSetFullFileName = ""
         ReturnValue.DataSetFileName = ""
-        ReturnValue.LockFileName = ""
+        ReturnValue.LockFullFileName = ""
 
         Try
             If MyRegistryPath.Length > 0 Then
@@ -548,9 +548,8 @@ Partial Public Class xmlDBManager
         If split.Path.Length > 0 Then
             Throw New ApplicationException("Angabe eines Pfades in DataSetLockFileName ist nicht zulässig!")
         End If
-        ' This field holds the full path despite its name. The lock file always sits in the
-        ' data folder.
-        ReturnValue.LockFileName = MyDataPath & "\" & split.FileName & "." & split.Extension
+        ' The lock file always sits in the data folder.
+        ReturnValue.LockFullFileName = MyDataPath & "\" & split.FileName & "." & split.Extension
         Return ReturnValue
     End Function
 
@@ -711,21 +710,21 @@ Partial Public Class xmlDBManager
         Dim SelectFolderAndTryAgain As Boolean = False
         Dim AbortLoading As Boolean = False
         Dim CurrentDatasetVersion As String = ""
-        Dim GetBackupFileName As Boolean = False
+        Dim LookForZipFile As Boolean = False
 
         '###########################################################################
-        'dataset file prüfen, backup-datei-namen abrufen (nicht autobackup vor load)
+        'dataset file prüfen, zip-datei-namen abrufen
 
         If UseZipCompression Then
-            GetBackupFileName = True
+            LookForZipFile = True
         ElseIf ConsiderZipCompression AndAlso Not File.Exists(MyDataSetFileNames.DataSetFullFileName) Then
-            GetBackupFileName = True
+            LookForZipFile = True
         End If
 
-        If GetBackupFileName Then
-            Dim backupFilename As String = FileOrZipHelper.GetZipFilename(MyDataSetFileNames.DataSetFullFileName)
-            If File.Exists(backupFilename) Then
-                MyDataSetFileNames.DataSetFullFileName = backupFilename
+        If LookForZipFile Then
+            Dim zipFilename As String = FileOrZipHelper.GetZipFilename(MyDataSetFileNames.DataSetFullFileName)
+            If File.Exists(zipFilename) Then
+                MyDataSetFileNames.DataSetFullFileName = zipFilename
             End If
         End If
 
@@ -1302,10 +1301,10 @@ Partial Public Class xmlDBManager
         Dim ReturnValue As New List(Of FileLockInfoResult)
         Dim bolGo As Boolean = True
 
-        If Not File.Exists(MyDataSetFileNames.LockFileName) Then
+        If Not File.Exists(MyDataSetFileNames.LockFullFileName) Then
             bolGo = False
         Else
-            Dim fInfo As New FileInfo(MyDataSetFileNames.LockFileName)
+            Dim fInfo As New FileInfo(MyDataSetFileNames.LockFullFileName)
             If fInfo.Length = 0 Then bolGo = False
         End If
 
@@ -1313,7 +1312,7 @@ Partial Public Class xmlDBManager
             Dim enc As Encoding = Encoding.GetEncoding(1252) 'ANSI-Windows-Codepage (deutsch)
             Dim sr As StreamReader = Nothing
             Try
-                sr = New StreamReader(MyDataSetFileNames.LockFileName, enc)
+                sr = New StreamReader(MyDataSetFileNames.LockFullFileName, enc)
                 While Not sr.EndOfStream
                     Dim splitArray() As String = sr.ReadLine.Split(Convert.ToChar(";"))
                     Dim inf As New FileLockInfoResult
@@ -1349,10 +1348,10 @@ Partial Public Class xmlDBManager
     Private Sub Unlock()
         Dim bolGo As Boolean = True
 
-        If Not File.Exists(MyDataSetFileNames.LockFileName) Then
+        If Not File.Exists(MyDataSetFileNames.LockFullFileName) Then
             bolGo = False
         Else
-            Dim fInfo As New FileInfo(MyDataSetFileNames.LockFileName)
+            Dim fInfo As New FileInfo(MyDataSetFileNames.LockFullFileName)
             If fInfo.Length = 0 Then bolGo = False
         End If
 
@@ -1362,7 +1361,7 @@ Partial Public Class xmlDBManager
             Dim Repeat As Integer = 1
             While True
                 Try
-                    Using sr As New StreamReader(MyDataSetFileNames.LockFileName, enc)
+                    Using sr As New StreamReader(MyDataSetFileNames.LockFullFileName, enc)
                         While Not sr.EndOfStream
                             Dim LockfileLine As String = sr.ReadLine
                             Dim Fields() As String = LockfileLine.Split(Convert.ToChar(";"))
@@ -1390,7 +1389,7 @@ Partial Public Class xmlDBManager
                         End While
                         sr.Close()
                     End Using
-                    Using sw As New StreamWriter(MyDataSetFileNames.LockFileName, False, enc)
+                    Using sw As New StreamWriter(MyDataSetFileNames.LockFullFileName, False, enc)
                         For Each Alteinträge As String In lstLock
                             sw.WriteLine(Alteinträge)
                         Next
@@ -1419,8 +1418,8 @@ Partial Public Class xmlDBManager
     ''' <remarks></remarks>
     Public Sub UnlockAll()
         ' Deletes the whole lock file, including lines of other users.
-        If File.Exists(MyDataSetFileNames.LockFileName) Then
-            File.Delete(MyDataSetFileNames.LockFileName)
+        If File.Exists(MyDataSetFileNames.LockFullFileName) Then
+            File.Delete(MyDataSetFileNames.LockFullFileName)
         End If
     End Sub
     ''' <summary>
@@ -1432,10 +1431,10 @@ Partial Public Class xmlDBManager
         ' so this covers any computer. Lines for this data set and lines of other users stay.
         Dim bolGo As Boolean = True
 
-        If Not File.Exists(MyDataSetFileNames.LockFileName) Then
+        If Not File.Exists(MyDataSetFileNames.LockFullFileName) Then
             bolGo = False
         Else
-            Dim fInfo As New FileInfo(MyDataSetFileNames.LockFileName)
+            Dim fInfo As New FileInfo(MyDataSetFileNames.LockFullFileName)
             If fInfo.Length = 0 Then bolGo = False
         End If
 
@@ -1445,7 +1444,7 @@ Partial Public Class xmlDBManager
             Dim sr As StreamReader = Nothing
             Dim sw As StreamWriter = Nothing
             Try
-                sr = New StreamReader(MyDataSetFileNames.LockFileName, enc)
+                sr = New StreamReader(MyDataSetFileNames.LockFullFileName, enc)
                 While Not sr.EndOfStream
                     Dim strLockText As String = sr.ReadLine
                     Dim sLockItems() As String = strLockText.Split(Convert.ToChar(";"))
@@ -1461,7 +1460,7 @@ Partial Public Class xmlDBManager
                 End While
                 sr.Close()
                 sr.Dispose()
-                sw = New StreamWriter(MyDataSetFileNames.LockFileName, False, enc)
+                sw = New StreamWriter(MyDataSetFileNames.LockFullFileName, False, enc)
                 For Each Alteinträge As String In lstLock
                     sw.WriteLine(Alteinträge)
                 Next
@@ -1493,10 +1492,10 @@ Partial Public Class xmlDBManager
         Call Unlock()
 
         Try
-            If File.Exists(MyDataSetFileNames.LockFileName) Then
-                Dim fInfo As New FileInfo(MyDataSetFileNames.LockFileName)
+            If File.Exists(MyDataSetFileNames.LockFullFileName) Then
+                Dim fInfo As New FileInfo(MyDataSetFileNames.LockFullFileName)
                 If fInfo.Length > 0 Then
-                    sr = New StreamReader(MyDataSetFileNames.LockFileName, enc)
+                    sr = New StreamReader(MyDataSetFileNames.LockFullFileName, enc)
                     While Not sr.EndOfStream
                         Dim LockfileLine As String = sr.ReadLine
                         lstLock.Add(LockfileLine)
@@ -1504,12 +1503,12 @@ Partial Public Class xmlDBManager
                     sr.Close()
                     sr.Dispose()
                 End If
-                File.Delete(MyDataSetFileNames.LockFileName)
+                File.Delete(MyDataSetFileNames.LockFullFileName)
             End If
             ' The line stores the full path with its current extension, plus the trimmed
             ' computer and user names.
             lstLock.Add(MyDataSetFileNames.DataSetFullFileName & ";" & My.Computer.Name.Trim & ";" & My.User.Name.Trim)
-            sw = New StreamWriter(MyDataSetFileNames.LockFileName, False, enc)
+            sw = New StreamWriter(MyDataSetFileNames.LockFullFileName, False, enc)
             For Each Alteinträge As String In lstLock
                 sw.WriteLine(Alteinträge)
             Next
